@@ -12,6 +12,10 @@ Namespace My
             ___BRDebug.Append("Unhandled Exception: " & Environment.NewLine & e.Exception.Message & Environment.NewLine & e.Exception.StackTrace, DebugMode.Normal, DebugIndent.None)
         End Sub
 
+        Private Sub MyApplication_Shutdown(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Shutdown
+            ___BRDebug.CleanupAsync().Wait()
+        End Sub
+
     End Class
 
 End Namespace

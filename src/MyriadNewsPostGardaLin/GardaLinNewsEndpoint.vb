@@ -331,7 +331,7 @@ Public Class GardaLinNewsEndpoint
     request.Method = System.Net.WebRequestMethods.Ftp.UploadFile
 
     Append("Reading file " & LocalFilePath, DebugMode.Normal, DebugIndent.None)
-    ut = New IO.FileStream(LocalFilePath, FileMode.Open)
+    ut = New FileStream(LocalFilePath, FileMode.Open)
     Try
       reqStream = request.GetRequestStream
     Catch ex As Exception
@@ -784,7 +784,7 @@ Public Class GardaLinNewsEndpoint
 
       Using utility = New TransferUtility(AWSAccessKey, AWSSecretKey, _AWSREgionEndpoint)
 
-        Dim fileinfo As FileInfo = New IO.FileInfo(localFilePath)
+        Dim fileinfo As FileInfo = New FileInfo(localFilePath)
         request.Key = fileinfo.Name
         Dim UPA As UploadProgressArgs = New UploadProgressArgs(0, 0, fileinfo.Length, localFilePath)
         Await utility.UploadAsync(request)
