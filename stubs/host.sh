@@ -57,7 +57,7 @@ export MONO_REGISTRY_PATH="$run/registry" MONO_IOMAP=all GARDALIN_RUN="$run"
 export LD_PRELOAD="$run/lib/libkernel32.so" LD_LIBRARY_PATH="$run/lib${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}"
 export AWS_ENDPOINT_URL_S3=http://127.0.0.1:$S3_PORT
 case $mode in
-    test) dotnet test "$top/tests/Tests.vbproj" ;;
+    test) xvfb-run -a -s "-screen 0 1024x768x24" dotnet test "$top/tests/Tests.vbproj" ;;
     start) xvfb-run -a -s "-screen 0 1024x768x24" mono "$top/src/bin/Debug/net48/MyriadNewsPostGardaLin.exe" "$@" ;;
     *) echo "usage: host.sh test|start ARGUMENTS..." >&2; exit 2 ;;
 esac
