@@ -2,11 +2,16 @@
 ''' INIFile through the kernel32 stand-in, with Windows paths.
 ''' </summary>
 Public Class INIFileTests
+    Implements IDisposable
 
     Private ReadOnly _Folder As String = Path.Combine(Path.GetTempPath(), "inifile-" & Guid.NewGuid().ToString("N"))
 
     Public Sub New()
         Directory.CreateDirectory(_Folder)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(_Folder, True)
     End Sub
 
     <Fact>

@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Linq
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
@@ -167,20 +168,13 @@ Module SqlServer
         w.Write(New Byte() {&H74, 0, 0, &H4})      ' TDS 7.4
         WriteBVarchar(w, "SQL Server stand-in")
         w.Write(New Byte() {&HF, 0, &H7, &HD0})    ' version 15.0.2000
-        Dim answer As New MemoryStream
-        Dim a As New BinaryWriter(answer)
-        a.Write(LOGINACK)
-        a.Write(CUShort(token.Length))
-        a.Write(token.ToArray())
         ' The default collation, whose locale SqlClient needs to look up column names.
-        a.Write(ENVCHANGE)
-        a.Write(CUShort(3 + COLLATION.Length))
-        a.Write(ENV_SQLCOLLATION)
-        a.Write(CByte(COLLATION.Length))
-        a.Write(COLLATION)
-        a.Write(CByte(0))
-        a.Write(DoneToken(0, 0))
-        Return answer.ToArray()
+        Dim change As New MemoryStream
+        change.WriteByte(ENV_SQLCOLLATION)
+        change.WriteByte(CByte(COLLATION.Length))
+        change.Write(COLLATION, 0, COLLATION.Length)
+        change.WriteByte(0)
+        Return Tokens(TokenOf(LOGINACK, token), TokenOf(ENVCHANGE, change), DoneToken(0, 0))
     End Function
 
     ''' <summary>
@@ -197,13 +191,19 @@ Module SqlServer
         WriteBVarchar(w, "stand-in")
         WriteBVarchar(w, "")
         w.Write(1)                                 ' line number
-        Dim answer As New MemoryStream
-        Dim a As New BinaryWriter(answer)
-        a.Write(ERROR_TOKEN)
-        a.Write(CUShort(token.Length))
-        a.Write(token.ToArray())
-        a.Write(DoneToken(DONE_ERROR, 0))
-        Return answer.ToArray()
+        Return Tokens(TokenOf(ERROR_TOKEN, token), DoneToken(DONE_ERROR, 0))
+    End Function
+
+    ''' <summary>
+    ''' A token of variable length: its type, the length of its body, and the body.
+    ''' </summary>
+    Private Function TokenOf(ByVal type As Byte, ByVal body As MemoryStream) As Byte()
+        Dim length As Integer = CInt(body.Length)
+        Return New Byte() {type, CByte(length And &HFF), CByte(length >> 8)}.Concat(body.ToArray()).ToArray()
+    End Function
+
+    Private Function Tokens(ByVal ParamArray parts As Byte()()) As Byte()
+        Return parts.SelectMany(Function(part) part).ToArray()
     End Function
 
     Private Function DoneToken(ByVal status As Short, ByVal rows As Long) As Byte()
