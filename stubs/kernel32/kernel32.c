@@ -151,8 +151,8 @@ static int add_line(void *ctx, char *line, char *start, char *end)
 unsigned int GetPrivateProfileSectionA(const char *section, char *ret, unsigned int size, const char *file)
 {
     struct listing l = { ret, size, 0 };
-    char *text = read_file(file);
     if (size < 2) return 0;
+    char *text = read_file(file);
     if (text) { each_line(text, section, add_line, &l); free(text); }
     ret[l.used] = 0;
     if (l.used == 0) ret[1] = 0;
