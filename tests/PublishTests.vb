@@ -9,8 +9,8 @@ Imports StatusCode = MyriadNewsPostGardaLin.GardaLinNewsEndpoint.StatusCode
 Public Class PublishTests
 
     ' The source is kept out of the temporary folder, where the encoded copy is written under the
-    ' same name.
-    Private ReadOnly _Audio As String = Path.Combine(RunFolder, "bulletin.wav")
+    ' same name; its name begins with "wav", so "/wav" in the whole path matches ".wav" too.
+    Private ReadOnly _Audio As String = Path.Combine(RunFolder, "wavebulletin.wav")
     Private ReadOnly _StoriesBefore As Integer = KeptStories().Length
 
     Public Sub New()

@@ -698,9 +698,9 @@ Public Class GardaLinNewsEndpoint
           ' The source path is rebuilt with the same Regex.Replace as newfilepath in
           ' EncodeAudioFile, so the two expressions must stay identical or the upload reads a file
           ' that was never written.
-          UploadToFtp(FtpAudioUrl, My.Computer.FileSystem.SpecialDirectories.Temp & "\" & Path.GetFileName(System.Text.RegularExpressions.Regex.Replace(_StoryParams.AudioLocalPath, ".wav", GetAudioFileExtension(_AudioFormat), System.Text.RegularExpressions.RegexOptions.IgnoreCase)), GetDestinationAudioFilename(_StoryParams.AudioLocalPath, _StoryParams.ID, 1), False)
+          UploadToFtp(FtpAudioUrl, My.Computer.FileSystem.SpecialDirectories.Temp & "\" & System.Text.RegularExpressions.Regex.Replace(Path.GetFileName(_StoryParams.AudioLocalPath), ".wav", GetAudioFileExtension(_AudioFormat), System.Text.RegularExpressions.RegexOptions.IgnoreCase), GetDestinationAudioFilename(_StoryParams.AudioLocalPath, _StoryParams.ID, 1), False)
         Case DestinationTypeEnum.AWS
-          Await UploadToS3(My.Computer.FileSystem.SpecialDirectories.Temp & "\" & Path.GetFileName(System.Text.RegularExpressions.Regex.Replace(_StoryParams.AudioLocalPath, ".wav", GetAudioFileExtension(_AudioFormat), System.Text.RegularExpressions.RegexOptions.IgnoreCase)), GetDestinationAudioFilename(_StoryParams.AudioLocalPath, _StoryParams.ID, 1), False)
+          Await UploadToS3(My.Computer.FileSystem.SpecialDirectories.Temp & "\" & System.Text.RegularExpressions.Regex.Replace(Path.GetFileName(_StoryParams.AudioLocalPath), ".wav", GetAudioFileExtension(_AudioFormat), System.Text.RegularExpressions.RegexOptions.IgnoreCase), GetDestinationAudioFilename(_StoryParams.AudioLocalPath, _StoryParams.ID, 1), False)
       End Select
     Catch ex As Exception
       ExitMethod("Error uploading audio : " & ex.Message)

@@ -87,8 +87,8 @@ Public Class INIFile
         intReturnCode = 0
         intReturnCode = GetPrivateProfileInt(Section, Key, CInt([Default]), mstrFilename)
 
-        ' Only a stored 1 reads as True.
-        Return (intReturnCode = 1)
+        ' Any non-zero value reads as True, so WriteBoolean's "-1" reads back as True.
+        Return (intReturnCode <> 0)
 
     End Function
 

@@ -399,7 +399,7 @@ Public Class frmMain
         m_Endpoint.BodyField = GetINISetting("FieldMappings", "BodyField")
 
         If m_Endpoint.TitleField.Trim.Length = 0 Then SetMessage("AppSetting TitleField not specified.")
-        If m_Endpoint.AbstractField.Trim.Length = 0 Then SetMessage("AppSetting AuthorField not specified.")
+        If m_Endpoint.AbstractField.Trim.Length = 0 Then SetMessage("AppSetting AbstractField not specified.")
         If m_Endpoint.BodyField.Trim.Length = 0 Then SetMessage("AppSetting BodyField not specified.")
 
         m_Endpoint.FtpImageUrl = GetINISetting("RemoteLocations", "FTPImageURL")
