@@ -49,8 +49,8 @@ Friend Class ___BRDebug
     Private Shared _Initialising As Boolean = False
     Private Shared _Initialised As Boolean = False
     Private Shared _CommandLineArgs As New List(Of String)
-    Private Shared _CustomFilePart As String
-    Private Shared _DebugLockObject As Object
+    Private Shared _CustomFilePart As String = ""
+    Private Shared _DebugLockObject As New Object
 
     Public Shared Property DebugMode() As DebugMode
         Get
@@ -329,7 +329,9 @@ Friend Class ___BRDebug
         If _DebugEnabled And _DebugMode <> DebugMode.Off AndAlso mode <= _DebugMode Then
             Select Case indent
                 Case DebugIndent.Outdent
-                    If Interlocked.Read(_IndentLevel) > 0 Then Interlocked.Decrement(_IndentLevel)
+                    ' Decrementing first and undoing a drop below zero keeps two threads that
+                    ' outdent at level 1 from both passing a check and leaving the level negative.
+                    If Interlocked.Decrement(_IndentLevel) < 0 Then Interlocked.Increment(_IndentLevel)
                 Case DebugIndent.ResetIndent
                     Interlocked.Exchange(_IndentLevel, 0)
                 Case DebugIndent.None, DebugIndent.Indent

@@ -19,11 +19,11 @@ Public Class BRDebugTests
     End Sub
 
     Private Shared Sub Reset()
-        Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Static
-        GetType(___BRDebug).GetField("_Initialised", flags).SetValue(Nothing, False)
-        GetType(___BRDebug).GetField("_FilePath", flags).SetValue(Nothing, New Text.StringBuilder())
-        GetType(___BRDebug).GetField("_BasePath", flags).SetValue(Nothing, "")
-        ___BRDebug.DebugMode = DebugMode.Off
+        ' As when the class is first loaded: every field cleared, then its initializers run again.
+        For Each field As FieldInfo In GetType(___BRDebug).GetFields(BindingFlags.NonPublic Or BindingFlags.Static)
+            If Not field.IsLiteral Then field.SetValue(Nothing, If(field.FieldType.IsValueType, Activator.CreateInstance(field.FieldType), Nothing))
+        Next
+        GetType(___BRDebug).TypeInitializer.Invoke(Nothing, Nothing)
         Using key As RegistryKey = Registry.LocalMachine.CreateSubKey(DEBUG_KEY)
             key.DeleteValue("DebugMode", False)
             key.DeleteValue("ExpireDebugsAfterDays", False)
@@ -67,6 +67,22 @@ Public Class BRDebugTests
         Assert.Contains("Startup: Debug initialised App.exe DEBUG", log)
         Assert.Contains(" => BRDebugTests.LogFileIsUnderDebugPathByProcessApplicationPartAndDate" & vbLf, log)
         Assert.Contains(" <= BRDebugTests.LogFileIsUnderDebugPathByProcessApplicationPartAndDate done" & vbLf, log)
+    End Sub
+
+    <Fact>
+    Public Sub ModeSetBeforeOrAfterInitDebugStillLogs()
+        ' Before any InitDebug, the line goes to a dated log in the working folder.
+        Dim early As String = "." & Date.Now.ToString("yyyyMMdd") & ".log"
+        ___BRDebug.DebugMode = DebugMode.Normal
+        ___BRDebug.Append("set before InitDebug")
+        Assert.Contains("set before InitDebug", File.ReadAllText(early))
+        File.Delete(early)
+
+        Reset()
+        ___BRDebug.InitDebug("Late", New List(Of String) From {"App.exe"})
+        ___BRDebug.DebugMode = DebugMode.Normal
+        ___BRDebug.Append("set after InitDebug")
+        Assert.Contains("set after InitDebug", File.ReadAllText(Path.Combine(RunFolder, "debug", ".Late." & Date.Now.ToString("yyyyMMdd") & ".log")))
     End Sub
 
     <Fact>

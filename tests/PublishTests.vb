@@ -93,6 +93,21 @@ Public Class PublishTests
     End Function
 
     <Fact>
+    Public Async Function NextStoryWithoutAttachmentGetsNoneOfTheEarlierStorysFiles() As Task
+        Dim endpoint As GardaLinNewsEndpoint = NewEndpoint()
+        Assert.Equal(StatusCode.Ok, Await Publish(endpoint, True))
+
+        Assert.Equal(StatusCode.Ok, endpoint.ReadNewsStory(44))
+        Assert.Equal(StatusCode.Ok, Await endpoint.Send())
+
+        Dim story As String = KeptStories().Last()
+        Assert.Contains("""title"":""Bypass reopens""", story)
+        Assert.Contains("""image"":null", story)
+        Assert.Contains("""audio"":null", story)
+        Assert.Empty(Directory.GetFiles(FtpFolder, "44-*", SearchOption.AllDirectories))
+    End Function
+
+    <Fact>
     Public Async Function StoryWithoutAudioIsSentWithoutIt() As Task
         Assert.Equal(StatusCode.Ok, Await Publish(NewEndpoint(), False))
 

@@ -204,7 +204,10 @@ Public Class GardaLinNewsEndpoint
       Return StatusCode.DatabaseConnectionError
     End Try
 
-    ' Starts Bad so that any path without a readable row leaves the story unpublishable.
+    ' Each read starts from fresh params, keeping only the category set before it, so no image or
+    ' audio of an earlier story is sent with this one. It starts Bad so that any path without a
+    ' readable row leaves the story unpublishable.
+    _StoryParams = New NewsEndPointParams With {.Category = _StoryParams.Category}
     _StoryParams.State = StoryState.Bad
 
     If datReader.Read Then
@@ -337,6 +340,7 @@ Public Class GardaLinNewsEndpoint
     Catch ex As Exception
       RaiseEvent UIMessage(Me, New MessageEventArgs("Error opening FTP output stream : " & ex.Message))
       _LastError = ex.Message
+      ut.Close()
       ExitMethod("Error opening FTP output stream : " & ex.Message)
       Return
     End Try
@@ -407,11 +411,16 @@ Public Class GardaLinNewsEndpoint
     Dim res As System.Net.HttpWebResponse = Nothing
     Try
       Dim json As New System.Runtime.Serialization.Json.DataContractJsonSerializer(params.GetType())  ' Get JSON writer for our data
-      json.WriteObject(req.GetRequestStream, params)                                                  ' Send JSON data to server
+      Using reqStream As Stream = req.GetRequestStream
+        json.WriteObject(reqStream, params)                                                           ' Send JSON data to server
+      End Using
       res = req.GetResponse
     Catch ex As Exception
+      ' An error status comes as a WebException that carries the server's response.
+      If TypeOf ex Is WebException Then res = CType(ex, WebException).Response
       If res IsNot Nothing Then
         _LastError = res.StatusCode & " " & res.StatusDescription
+        res.Close()
       Else
         _LastError = ex.Message
       End If
@@ -670,6 +679,7 @@ Public Class GardaLinNewsEndpoint
       RaiseEvent UIMessage(Me, New MessageEventArgs("Error sending content: " & ex.Message))
       RaiseEvent PublishingCompleted(Me, EventArgs.Empty)
       Append("Error sending content: " & ex.Message, DebugMode.Normal, DebugIndent.Outdent)
+      Return StatusCode.ContentError
     End Try
 
     RaiseEvent UIMessage(Me, New MessageEventArgs("Story published OK."))

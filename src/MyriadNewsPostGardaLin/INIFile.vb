@@ -111,10 +111,12 @@ Public Class INIFile
             ' Entries arrive as key=value strings, each null-terminated, with one more null after
             ' the last.
             intRet = GetPrivateProfileSection(Section, lpBuff, 10000, mstrFilename)
+            Dim bytContent(intRet) As Byte
             For i As Integer = 0 To intRet
-                ' Each byte maps to the Char of the same code, not through the ANSI code page.
-                stbContent += Convert.ToChar(Runtime.InteropServices.Marshal.ReadByte(lpBuff, i))
+                bytContent(i) = Runtime.InteropServices.Marshal.ReadByte(lpBuff, i)
             Next
+            ' The bytes are decoded through the ANSI code page, as ReadString's are.
+            stbContent = System.Text.Encoding.Default.GetString(bytContent)
             Runtime.InteropServices.Marshal.FreeHGlobal(lpBuff)
 
             ' Removing the closing double null before splitting keeps empty entries off the end.
