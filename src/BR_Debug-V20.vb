@@ -29,7 +29,7 @@ Friend Class ___BRDebug
     Friend Const EXIT_PREFIX As String = "<= "
 
     Private Const INDENT_SIZE As Integer = 4
-    Private Const MAX_INDENT_SPACES As Integer = 25 'max of 100 chars indentation
+    Private Const MAX_INDENT_LEVEL As Integer = 25 'max of 100 chars indentation
     Private Const EXCEPTION_DIG_LEVEL As Integer = 3
 
     ''' <summary>
@@ -402,7 +402,7 @@ Friend Class ___BRDebug
 
             ' Going past 25 levels resets the level to zero rather than capping it. Unpaired enter
             ' calls therefore show up as a jump back to the left margin.
-            If _IndentLevel > MAX_INDENT_SPACES Then
+            If _IndentLevel > MAX_INDENT_LEVEL Then
                 'error or something, have bust the max indentation, so reset it
                 Interlocked.Exchange(_IndentLevel, 0)
             End If

@@ -70,14 +70,14 @@ Public Class GardaLinNewsEndpoint
   ''' Field initializers run in declaration order, so _AWSRegionName must stay above this line or
   ''' the lookup gets Nothing.
   ''' </summary>
-  Private _AWSREgionEndpoint As RegionEndpoint = RegionEndpoint.GetBySystemName(_AWSRegionName)
+  Private _AWSRegionEndpoint As RegionEndpoint = RegionEndpoint.GetBySystemName(_AWSRegionName)
   Public Property AWSRegionName As String
     Get
       Return _AWSRegionName
     End Get
     Set(value As String)
       _AWSRegionName = value
-      _AWSREgionEndpoint = RegionEndpoint.GetBySystemName(_AWSRegionName)
+      _AWSRegionEndpoint = RegionEndpoint.GetBySystemName(_AWSRegionName)
     End Set
   End Property
 
@@ -792,7 +792,7 @@ Public Class GardaLinNewsEndpoint
       localFilePath = destfname
       _TempFiles.Add(destfname)
 
-      Using utility = New TransferUtility(AWSAccessKey, AWSSecretKey, _AWSREgionEndpoint)
+      Using utility = New TransferUtility(AWSAccessKey, AWSSecretKey, _AWSRegionEndpoint)
 
         Dim fileinfo As FileInfo = New FileInfo(localFilePath)
         request.Key = fileinfo.Name

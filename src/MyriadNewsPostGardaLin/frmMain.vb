@@ -33,8 +33,8 @@ Public Class frmMain
         InitDebug("Myriad News Post GardaLin", D)
 
         Dim cp As ReadOnlyCollection(Of String) = My.Application.CommandLineArgs
-        Dim Ok As Boolean = False
-        Dim DBOk As Boolean = False
+        Dim DatabaseOK As Boolean = False
+        Dim StoryIdOK As Boolean = False
         Dim ProfileOK As Boolean = False
 
         Dim p As String = ""
@@ -64,10 +64,10 @@ Public Class frmMain
         EnterMethod(p)
         ' The story ID must be numeric, and the profile and database must be non-empty. Otherwise
         ' the program closes.
-        DBOk = IsNumeric(_StoryId)
+        StoryIdOK = IsNumeric(_StoryId)
         ProfileOK = _PsqProfileName.Length > 0
-        Ok = _Database.Length > 0
-        If Not Ok Or Not ProfileOK Or Not DBOk Then
+        DatabaseOK = _Database.Length > 0
+        If Not DatabaseOK Or Not ProfileOK Or Not StoryIdOK Then
             Dim s As String = "Closing application, missing Database (" & _Database & "), Profile (" & _PsqProfileName & ") or Story ID(" & _StoryId & ")"
             ExitMethod(s)
             ' Application.Exit does not stop this handler, so Exit Sub is needed to skip the rest
@@ -97,7 +97,7 @@ Public Class frmMain
         Dim s2 As String = "Reading categories"
         Append(s2, DebugMode.Normal, DebugIndent.None)
 
-        Dim ini As New IniFile(_MyriadDataLocation & INI_FILE)
+        Dim ini As New INIFile(_MyriadDataLocation & INI_FILE)
         Dim sections() As String = ini.ReadSection("CMSCATEGORIES")
         Dim List As New Collection(Of ComboItem)
 
@@ -179,7 +179,7 @@ Public Class frmMain
     ''' The INI file is re-read on every call. A missing key returns "".
     ''' </summary>
     Private Function GetINISetting(ByRef SectionName As String, ByRef SettingName As String) As String
-        Dim f As New IniFile(_MyriadDataLocation & INI_FILE)
+        Dim f As New INIFile(_MyriadDataLocation & INI_FILE)
         Return f.ReadString(SectionName, SettingName, "")
     End Function
 
@@ -303,7 +303,7 @@ Public Class frmMain
                   End Sub)
     End Sub
 
-    Private Sub m_clsManx_UIMessage(sender As Object, e As GardaLinNewsEndpoint.MessageEventArgs) Handles _Endpoint.UIMessage
+    Private Sub _Endpoint_UIMessage(sender As Object, e As GardaLinNewsEndpoint.MessageEventArgs) Handles _Endpoint.UIMessage
         SetMessage(e._Message)
     End Sub
 
