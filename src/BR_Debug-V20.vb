@@ -167,7 +167,7 @@ Friend Class ___BRDebug
             If String.IsNullOrWhiteSpace(debugFilePath) Then debugFilePath = Environment.GetEnvironmentVariable("WINDIR").Substring(0, 2) & Path.DirectorySeparatorChar & "DebugFiles"
             ' A trailing separator is needed because the process folder is appended directly after
             ' this.
-            If Not debugFilePath.ToString().EndsWith(Path.DirectorySeparatorChar) Then debugFilePath &= Path.DirectorySeparatorChar
+            If Not debugFilePath.EndsWith(Path.DirectorySeparatorChar) Then debugFilePath &= Path.DirectorySeparatorChar
             _FilePath.Append(debugFilePath)
 
             ' When logging is off at this point, _BasePath stays empty, and Cleanup then does

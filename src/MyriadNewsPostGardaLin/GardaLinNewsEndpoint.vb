@@ -796,7 +796,6 @@ Public Class GardaLinNewsEndpoint
 
         Dim fileinfo As FileInfo = New FileInfo(localFilePath)
         request.Key = fileinfo.Name
-        Dim UPA As UploadProgressArgs = New UploadProgressArgs(0, 0, fileinfo.Length, localFilePath)
         Await utility.UploadAsync(request)
 
       End Using

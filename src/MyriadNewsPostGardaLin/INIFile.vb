@@ -120,7 +120,7 @@ Public Class INIFile
             Runtime.InteropServices.Marshal.FreeHGlobal(lpBuff)
 
             ' Removing the closing double null before splitting keeps empty entries off the end.
-            stbContent = stbContent.Replace("" & vbNullChar & vbNullChar & "", "")
+            stbContent = stbContent.Replace(vbNullChar & vbNullChar, "")
             Return Split(stbContent, vbNullChar)
         Else
             Return Nothing

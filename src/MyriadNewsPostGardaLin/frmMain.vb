@@ -68,8 +68,7 @@ Public Class frmMain
         ProfileOK = _PsqProfileName.Length > 0
         DatabaseOK = _Database.Length > 0
         If Not DatabaseOK Or Not ProfileOK Or Not StoryIdOK Then
-            Dim s As String = "Closing application, missing Database (" & _Database & "), Profile (" & _PsqProfileName & ") or Story ID(" & _StoryId & ")"
-            ExitMethod(s)
+            ExitMethod("Closing application, missing Database (" & _Database & "), Profile (" & _PsqProfileName & ") or Story ID(" & _StoryId & ")")
             ' Application.Exit does not stop this handler, so Exit Sub is needed to skip the rest
             ' of Load.
             Application.Exit()
@@ -94,8 +93,7 @@ Public Class frmMain
 
         _Connect = key.GetValue("SQLServerConnection")
 
-        Dim s2 As String = "Reading categories"
-        Append(s2, DebugMode.Normal, DebugIndent.None)
+        Append("Reading categories", DebugMode.Normal, DebugIndent.None)
 
         Dim ini As New INIFile(_MyriadDataLocation & INI_FILE)
         Dim sections() As String = ini.ReadSection("CMSCATEGORIES")
@@ -103,8 +101,7 @@ Public Class frmMain
 
         ' In case of failure reading the category list we ignore any errors (On error resume next)
         On Error Resume Next
-        s2 = "Reading categories"
-        Append(s2, DebugMode.Normal, DebugIndent.None)
+        Append("Reading categories", DebugMode.Normal, DebugIndent.None)
 
         ' The -1 placeholder is what cmdSend_Click checks to detect that no category was chosen.
         List.Add(New ComboItem("<Select Category>", -1))
@@ -138,14 +135,14 @@ Public Class frmMain
         ' A missing, zero or negative offset means today. An offset of 2 gives two days from now,
         ' and the hour and minute combos start at 00 regardless.
         If Offset > 0 Then
-            dtStartDate.Value = DateAdd(DateInterval.Day, CDbl(Offset), Now)
+            dtStartDate.Value = DateAdd(DateInterval.Day, Offset, Now)
         Else
             dtStartDate.Value = Now
         End If
 
         Offset = Val(GetINISetting("Defaults", "EndDateOffset"))
         If Offset > 0 Then
-            dtEndDate.Value = DateAdd(DateInterval.Day, CDbl(Offset), Now)
+            dtEndDate.Value = DateAdd(DateInterval.Day, Offset, Now)
         Else
             dtEndDate.Value = Now
         End If
@@ -342,10 +339,10 @@ Public Class frmMain
         ' the combos are filled from 0 in steps of 1, so index 9 means "09". Changing the item
         ' list, for example to 15-minute steps, changes the time sent.
         StartDate = New Date(dtStartDate.Value.Year, dtStartDate.Value.Month, dtStartDate.Value.Day,
-                             Val(cboStartHour.SelectedIndex), Val(cboStartMin.SelectedIndex), 0, 0, DateTimeKind.Local)
+                             cboStartHour.SelectedIndex, cboStartMin.SelectedIndex, 0, 0, DateTimeKind.Local)
 
         EndDate = New Date(dtEndDate.Value.Year, dtEndDate.Value.Month, dtEndDate.Value.Day,
-                           Val(cboEndHour.SelectedIndex), Val(cboEndMin.SelectedIndex), 0, 0, DateTimeKind.Local)
+                           cboEndHour.SelectedIndex, cboEndMin.SelectedIndex, 0, 0, DateTimeKind.Local)
 
         ' Check start/end date availability
         If chkStartDate.Checked AndAlso chkEndDate.Checked Then
@@ -366,7 +363,7 @@ Public Class frmMain
                 ' LifespanWarning is in minutes. With 60, a start of 10:00 and an end of 10:30,
                 ' 11:00 is later than 10:30, so the user is asked to confirm a 30-minute life. A
                 ' value of 0 or a missing setting turns the check off.
-                If StartDate.AddMinutes(CDbl(Warning)).ToFileTime() > EndDate.ToFileTime() Then
+                If StartDate.AddMinutes(Warning).ToFileTime() > EndDate.ToFileTime() Then
                     If MsgBox($"Life time of Story is only {DateDiff(DateInterval.Minute, StartDate, EndDate)} minutes.{vbLf}{vbLf}Continue ?",
                               vbQuestion + vbYesNo) = MsgBoxResult.No Then
                         ExitMethod()
@@ -450,8 +447,7 @@ Public Class frmMain
             Case Else
                 SetMessage("Audio format " & fmt & " is not supported.")
         End Select
-        Dim s As String = "Reading news story"
-        Append(s, DebugMode.Normal, DebugIndent.None)
+        Append("Reading news story", DebugMode.Normal, DebugIndent.None)
 
         ' A return of 0 means the story was read. Val then CInt rounds a numeric ID like "12.7" to
         ' 13.
