@@ -250,7 +250,7 @@ Public Class GardaLinNewsEndpoint
 
     If _StoryParams.State = StoryState.Good Then
       ' Read the first image attachment and give back its file path
-      cmd.CommandText = "SELECT TOP " & 1 & " [ImageFilename] FROM [StoryAttachments] WHERE [StoryReference] = " & StoryID.ToString & " ORDER BY [position]"
+      cmd.CommandText = "SELECT TOP " & MAX_IMAGES & " [ImageFilename] FROM [StoryAttachments] WHERE [StoryReference] = " & StoryID.ToString & " ORDER BY [position]"
       datReader = cmd.ExecuteReader
       If datReader.Read Then
         _StoryParams.ImageLocalPath = GetAttachmentFullPath(datReader("imagefilename") & "", StoryID.ToString)

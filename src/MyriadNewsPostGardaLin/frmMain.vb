@@ -449,9 +449,8 @@ Public Class frmMain
         End Select
         Append("Reading news story", DebugMode.Normal, DebugIndent.None)
 
-        ' A return of 0 means the story was read. Val then CInt rounds a numeric ID like "12.7" to
-        ' 13.
-        If m_Endpoint.ReadNewsStory(CInt(Val(_StoryId))) = 0 Then
+        ' Val then CInt rounds a numeric ID like "12.7" to 13.
+        If m_Endpoint.ReadNewsStory(CInt(Val(_StoryId))) = GardaLinNewsEndpoint.StatusCode.Ok Then
 
             ' With no /AUDIO argument the path is empty and no message appears. In either case the
             ' story is still sent without audio.
