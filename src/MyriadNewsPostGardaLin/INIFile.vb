@@ -105,8 +105,8 @@ Public Class INIFile
         'Check if the file exists
         If My.Computer.FileSystem.FileExists(mstrFilename) Then
 
-            ' 10000 times the 2-byte Char allocates 20000 bytes; the ANSI call is allowed 10000
-            ' one-byte characters.
+            ' Marshal.SizeOf gives 1 for a Char, marshalled as an ANSI character, so this allocates
+            ' 10000 bytes, the 10000 one-byte characters the ANSI call is allowed.
             lpBuff = Runtime.InteropServices.Marshal.AllocHGlobal(10000 * Runtime.InteropServices.Marshal.SizeOf(chrThrow))
             ' Entries arrive as key=value strings, each null-terminated, with one more null after
             ' the last.
