@@ -97,7 +97,7 @@ Public Class INIFile
     ''' <returns>An array containing all the line items in the section, if the section has no lines in it then a zero length array is returned
     ''' If the file does not exist then Nothing is returned </returns>
     Public Function ReadSection(ByRef Section As String) As String()
-        Dim stbContent As String = ""
+        Dim strContent As String = ""
         Dim lpBuff As IntPtr
         Dim chrThrow As Char
 
@@ -116,12 +116,12 @@ Public Class INIFile
                 bytContent(i) = Runtime.InteropServices.Marshal.ReadByte(lpBuff, i)
             Next
             ' The bytes are decoded through the ANSI code page, as ReadString's are.
-            stbContent = System.Text.Encoding.Default.GetString(bytContent)
+            strContent = System.Text.Encoding.Default.GetString(bytContent)
             Runtime.InteropServices.Marshal.FreeHGlobal(lpBuff)
 
             ' Removing the closing double null before splitting keeps empty entries off the end.
-            stbContent = stbContent.Replace(vbNullChar & vbNullChar, "")
-            Return Split(stbContent, vbNullChar)
+            strContent = strContent.Replace(vbNullChar & vbNullChar, "")
+            Return Split(strContent, vbNullChar)
         Else
             Return Nothing
         End If

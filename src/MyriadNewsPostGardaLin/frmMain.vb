@@ -27,10 +27,10 @@ Public Class frmMain
 
     Private Sub frmMain_Load(sender As Object, e As EventArgs) Handles Me.Load
 
-        Dim D = New List(Of String)(Environment.GetCommandLineArgs)
+        Dim debugArgs = New List(Of String)(Environment.GetCommandLineArgs)
         ' Only an element exactly equal to "/DEBUG" is removed. Other casings stay in the list.
-        D.Remove("/DEBUG")
-        InitDebug("Myriad News Post GardaLin", D)
+        debugArgs.Remove("/DEBUG")
+        InitDebug("Myriad News Post GardaLin", debugArgs)
 
         Dim cp As ReadOnlyCollection(Of String) = My.Application.CommandLineArgs
         Dim DatabaseOK As Boolean = False
@@ -96,25 +96,25 @@ Public Class frmMain
         Append("Reading categories", DebugMode.Normal, DebugIndent.None)
 
         Dim ini As New INIFile(_MyriadDataLocation & INI_FILE)
-        Dim sections() As String = ini.ReadSection("CMSCATEGORIES")
-        Dim List As New Collection(Of ComboItem)
+        Dim categoryLines() As String = ini.ReadSection("CMSCATEGORIES")
+        Dim categoryItems As New Collection(Of ComboItem)
 
         ' In case of failure reading the category list we ignore any errors (On error resume next)
         On Error Resume Next
         Append("Reading categories", DebugMode.Normal, DebugIndent.None)
 
         ' The -1 placeholder is what cmdSend_Click checks to detect that no category was chosen.
-        List.Add(New ComboItem("<Select Category>", -1))
-        For i As Integer = 0 To sections.GetUpperBound(0)
+        categoryItems.Add(New ComboItem("<Select Category>", -1))
+        For i As Integer = 0 To categoryLines.GetUpperBound(0)
             ' Lines without "=" are skipped. The split is at the first "=", so "News=12" gives
             ' Name "News" and Value "12", and the value may contain "=".
-            If sections(i).Contains("=") Then
-                List.Add(New ComboItem(sections(i).Substring(0, sections(i).IndexOf("=")),
-                                        sections(i).Substring(sections(i).IndexOf("=") + 1)))
+            If categoryLines(i).Contains("=") Then
+                categoryItems.Add(New ComboItem(categoryLines(i).Substring(0, categoryLines(i).IndexOf("=")),
+                                                 categoryLines(i).Substring(categoryLines(i).IndexOf("=") + 1)))
             End If
         Next
 
-        cboCategory.DataSource = List
+        cboCategory.DataSource = categoryItems
         cboCategory.DisplayMember = "Name"
         cboCategory.ValueMember = "Value"
 
